@@ -77,10 +77,10 @@ Public Class Form1
         SaveFD.ShowDialog()
 
         savefilename = SaveFD.FileName
-        ' Only the folder of the chosen path is kept, with its trailing backslash, and the
-        ' typed name is dropped. A path with no backslash yields an empty string, so output
-        ' goes under the current directory.
-        Dim lastbackslash As Integer = savefilename.LastIndexOfAny("\")
+        ' Only the folder of the chosen path is kept, with its trailing separator ('\' or '/'),
+        ' and the typed name is dropped. A path with no separator yields an empty string, so
+        ' output goes under the current directory.
+        Dim lastbackslash As Integer = savefilename.LastIndexOfAny("\/")
         lastbackslash = lastbackslash + 1
         savefilename = savefilename.Substring(0, lastbackslash)
         '***************************************************
@@ -151,11 +151,11 @@ Public Class Form1
                         valfilename = filename(i).Substring(pointer, Len(filename(i)) - pointer)
                     Next
 
-                    ' This is the folder part with its trailing backslash, or empty when the
-                    ' name has no folder.
+                    ' This is the folder part with its trailing separator, or empty when the
+                    ' name has no folder. Its '\' become this system's separator.
                     Dim lastforwardslash As Integer = valfilename.LastIndexOfAny("\")
                     lastforwardslash = lastforwardslash + 1
-                    exportdirectory = valfilename.Substring(0, lastforwardslash)
+                    exportdirectory = valfilename.Substring(0, lastforwardslash).Replace("\"c, Path.DirectorySeparatorChar)
                     Dim lastbackslash2 As Integer = filename(i).LastIndexOfAny("\")
                     lastbackslash2 = lastbackslash2 + 1
                     wadfilename(i) = filename(i).Substring(lastbackslash2, Len(filename(i)) - lastbackslash2)
