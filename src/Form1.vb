@@ -181,8 +181,8 @@ Public Class Form1
                         br.BaseStream.Seek(newoffset, SeekOrigin.Begin)
                         Continue For
                     End If
-                    If System.IO.Directory.Exists(savefilename & exportdirectory) Then
-                        ' path exists already
+                    If savefilename & exportdirectory = "" OrElse System.IO.Directory.Exists(savefilename & exportdirectory) Then
+                        ' path exists already; an empty one is the current folder
                     Else
                         System.IO.Directory.CreateDirectory(savefilename & exportdirectory)
                     End If

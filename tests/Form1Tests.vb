@@ -42,7 +42,7 @@ Public Class Form1Tests
     Private Function MakeWad() As String
         Dim entries As New Dictionary(Of String, Byte()) From {
             {"Data\Levels\X\a.tng", Tng}, {"Data\Levels\X\a.lev", Lev},
-            {"Data\Levels\b.txt", Tng}, {"Data\..\..\escape.tng", Tng}}
+            {"Data\b.txt", Tng}, {"Data\..\..\escape.tng", Tng}}
         Dim wad As String = Path.Combine(tmp, "test.wad")
         Using w As New BinaryWriter(File.Create(wad))
             w.Write(New Byte(&H1F) {})
