@@ -88,7 +88,7 @@ Public Class Form1
         If filename = "" Then
             MsgBox("Try to select a file next time")
         Else
-            Dim fs As New FileStream(filename, FileMode.Open)
+            Dim fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
             If filename = "" Then
                 MsgBox("Enter a File")
             Else
@@ -187,8 +187,9 @@ Public Class Form1
                         System.IO.Directory.CreateDirectory(savefilename & exportdirectory)
                     End If
                     ' OpenOrCreate does not truncate, so without this delete a longer existing
-                    ' file would keep its old tail.
-                    If System.IO.File.Exists(savefilename & exportdirectory & wadfilename(i)) Then
+                    ' file would keep its old tail. Only a file that this entry rewrites goes.
+                    If System.IO.File.Exists(savefilename & exportdirectory & wadfilename(i)) AndAlso
+                        (wadfileext(i) = "tng" AndAlso chkTNG.Checked OrElse wadfileext(i) = "lev" AndAlso (chkLevU.Checked OrElse chkLevP.Checked)) Then
                         System.IO.File.Delete(savefilename & exportdirectory & wadfilename(i))
                     End If
                     ' A Dim without an initializer inside a loop keeps its value from the

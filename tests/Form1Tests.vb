@@ -126,7 +126,10 @@ Public Class Form1Tests
     <Fact>
     Public Sub TngIsWrittenUnderThePickedFolderLessItsFirstFolder()
         Open()
-        Assert.Single(Rip(Path.Combine(out, "dump")))
+        ' The archive is open for reading elsewhere, so it can be read but not written.
+        Using File.OpenRead(Path.Combine(tmp, "test.wad"))
+            Assert.Single(Rip(Path.Combine(out, "dump")))
+        End Using
         Assert.Equal(Tng, File.ReadAllBytes(Path.Combine(out, "Levels", "X", "a.tng")))
     End Sub
 
@@ -134,8 +137,13 @@ Public Class Form1Tests
     Public Sub UnpatchedLevIsWrittenAsItIs()
         Open()
         Check("chkLevU").Checked = True
+        Check("chkTNG").Checked = False
+        ' An earlier extracted file that this run does not select stays as it was.
+        Directory.CreateDirectory(Path.Combine(out, "Levels", "X"))
+        File.WriteAllBytes(Path.Combine(out, "Levels", "X", "a.tng"), {9})
         Rip(Path.Combine(out, "dump"))
         Assert.Equal(Lev, File.ReadAllBytes(Path.Combine(out, "Levels", "X", "a.lev")))
+        Assert.Equal({CByte(9)}, File.ReadAllBytes(Path.Combine(out, "Levels", "X", "a.tng")))
     End Sub
 
     <Fact>
