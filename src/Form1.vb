@@ -153,9 +153,9 @@ Public Class Form1
 
                     ' This is the folder part with its trailing separator, or empty when the
                     ' name has no folder. Its '\' become this system's separator.
-                    Dim lastforwardslash As Integer = valfilename.LastIndexOfAny("\")
-                    lastforwardslash = lastforwardslash + 1
-                    exportdirectory = valfilename.Substring(0, lastforwardslash).Replace("\"c, Path.DirectorySeparatorChar)
+                    Dim lastfolderbackslash As Integer = valfilename.LastIndexOfAny("\")
+                    lastfolderbackslash = lastfolderbackslash + 1
+                    exportdirectory = valfilename.Substring(0, lastfolderbackslash).Replace("\"c, Path.DirectorySeparatorChar)
                     Dim lastbackslash2 As Integer = filename(i).LastIndexOfAny("\")
                     lastbackslash2 = lastbackslash2 + 1
                     wadfilename(i) = filename(i).Substring(lastbackslash2, Len(filename(i)) - lastbackslash2)
@@ -366,7 +366,7 @@ Public Class Form1
     ''' <summary>
     ''' Both lev options write to the same path, so they are kept mutually exclusive.
     ''' </summary>
-    Private Sub CheckBox2_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkLevU.CheckedChanged
+    Private Sub chkLevU_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkLevU.CheckedChanged
         If chkLevU.Checked = True Then
             chkLevP.Checked = False
         End If
