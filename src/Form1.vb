@@ -240,27 +240,23 @@ Public Class Form1
                                 wbw.Write(valueofbyte)
                             Next
                             ' The header ints sit at offsets 13, 26, 38 and 42 of the lev
-                            ' data, and each is written through before being kept.
-                            valueofname = br.ReadInt32()
-                            wbw.Write(valueofname)
-                            jump = valueofname
+                            ' data, and each is kept and written through.
+                            jump = br.ReadInt32()
+                            wbw.Write(jump)
                             For bytecount = 1 To 9
                                 valueofbyte = br.ReadByte()
                                 wbw.Write(valueofbyte)
                             Next
-                            valueofname = br.ReadInt32()
-                            wbw.Write(valueofname)
-                            trick = valueofname
+                            trick = br.ReadInt32()
+                            wbw.Write(trick)
                             For fileskip = 1 To 8
                                 valueofbyte = br.ReadByte()
                                 wbw.Write(valueofbyte)
                             Next
-                            valueofname = br.ReadInt32()    'lx
-                            wbw.Write(valueofname)
-                            lx = valueofname
-                            valueofname = br.ReadInt32()    'hx
-                            wbw.Write(valueofname)
-                            hx = valueofname
+                            lx = br.ReadInt32()
+                            wbw.Write(lx)
+                            hx = br.ReadInt32()
+                            wbw.Write(hx)
 
                             ' VB "/" divides as floating point, and assigning to an Integer
                             ' rounds to nearest with halves going to even. A 32 by 32 grid
