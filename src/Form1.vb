@@ -186,12 +186,6 @@ Public Class Form1
                     Else
                         System.IO.Directory.CreateDirectory(savefilename & exportdirectory)
                     End If
-                    ' OpenOrCreate does not truncate, so without this delete a longer existing
-                    ' file would keep its old tail. Only a file that this entry rewrites goes.
-                    If System.IO.File.Exists(savefilename & exportdirectory & wadfilename(i)) AndAlso
-                        (wadfileext(i) = "tng" AndAlso chkTNG.Checked OrElse wadfileext(i) = "lev" AndAlso (chkLevU.Checked OrElse chkLevP.Checked)) Then
-                        System.IO.File.Delete(savefilename & exportdirectory & wadfilename(i))
-                    End If
                     ' A Dim without an initializer inside a loop keeps its value from the
                     ' previous pass, so wbw can still refer to the last writer when this entry
                     ' opens none.
@@ -200,21 +194,21 @@ Public Class Form1
                     'Save TNG Files
                     If chkTNG.Checked = True Then
                         If wadfileext(i) = "tng" Then
-                            writerfilestream = New System.IO.FileStream(savefilename & exportdirectory & wadfilename(i), IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+                            writerfilestream = New System.IO.FileStream(savefilename & exportdirectory & wadfilename(i), IO.FileMode.Create, IO.FileAccess.Write)
                             wbw = New BinaryWriter(writerfilestream)
                         End If
                     End If
                     'Save Unpatched Lev
                     If chkLevU.Checked = True Then
                         If wadfileext(i) = "lev" Then
-                            writerfilestream = New System.IO.FileStream(savefilename & exportdirectory & wadfilename(i), IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+                            writerfilestream = New System.IO.FileStream(savefilename & exportdirectory & wadfilename(i), IO.FileMode.Create, IO.FileAccess.Write)
                             wbw = New BinaryWriter(writerfilestream)
                         End If
                     End If
                     'Save Patched Lev
                     If chkLevP.Checked = True Then
                         If wadfileext(i) = "lev" Then
-                            writerfilestream = New System.IO.FileStream(savefilename & exportdirectory & wadfilename(i), IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+                            writerfilestream = New System.IO.FileStream(savefilename & exportdirectory & wadfilename(i), IO.FileMode.Create, IO.FileAccess.Write)
                             wbw = New BinaryWriter(writerfilestream)
                         End If
                     End If

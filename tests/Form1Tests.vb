@@ -138,9 +138,11 @@ Public Class Form1Tests
         Open()
         Check("chkLevU").Checked = True
         Check("chkTNG").Checked = False
-        ' An earlier extracted file that this run does not select stays as it was.
+        ' An earlier extracted file that this run does not select stays as it was, and a
+        ' longer one that it rewrites keeps no old tail.
         Directory.CreateDirectory(Path.Combine(out, "Levels", "X"))
         File.WriteAllBytes(Path.Combine(out, "Levels", "X", "a.tng"), {9})
+        File.WriteAllBytes(Path.Combine(out, "Levels", "X", "a.lev"), New Byte(999) {})
         Rip(Path.Combine(out, "dump"))
         Assert.Equal(Lev, File.ReadAllBytes(Path.Combine(out, "Levels", "X", "a.lev")))
         Assert.Equal({CByte(9)}, File.ReadAllBytes(Path.Combine(out, "Levels", "X", "a.tng")))
